@@ -53,7 +53,9 @@ Namespace _Comunes
             Body.Attributes("onload") &= "alert('" & HttpUtility.JavaScriptStringEncode(Mensaje) & "');"
         End Sub
 
+        'La ThreadAbortException de un Response.Redirect no es un error.
         Public Shared Sub LogExcepcionYAlert(ByVal Origen As Object, ByVal Excepcion As Exception, ByVal Com As _Apunte.cComunArea, ByVal Donde As String, ByVal Pagina As Page, ByVal IdBody As String)
+            If TypeOf Excepcion Is Threading.ThreadAbortException Then Exit Sub
             LogErrorYAlert(Origen, Donde & ": " & Excepcion.Message, Com, Donde, Pagina, IdBody)
         End Sub
     End Class
