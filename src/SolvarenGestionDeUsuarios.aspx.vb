@@ -297,7 +297,9 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 TrataERRor("Error. no está configurada la URL de acceso a DIRA para el alta de usuarios externos")
                 Return False
             End If
-            TrataERRor( "AltaDIRA_EXT: No Implementado")
+            Dim MensajeErrorDira As String = ""
+            If LlamarDIRA(ExecUrl & CodigoDeUsuario, MensajeErrorDira) Then Return True
+            TrataERRor(MensajeErrorDira)
             Return False
 
         Catch objException As Exception
@@ -372,8 +374,8 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 TrataERRor( "Error. no está configurada la URL de acceso a DIRA para la baja de usuarios Externos.")
                 Return False
             End If
-
-            TrataERRor( "BajaDIRA_EXT: No Implementado")
+            If LlamarDIRA(ExecUrl & CodigoDeUsuario, MensajeErrorDira) Then Return True
+            TrataERRor(MensajeErrorDira)
             Return False
         Catch objException As Exception
             TrataERRor( "BajaDIRA_EXT.Excepcion:" & objException.Message)
@@ -456,15 +458,41 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 Return False
             End If
             ExecUrl += CodigoDeUsuario
-            com.Log( "ExecUrl:" & ExecUrl, "OpenUrl", "", "")
-            MensajeError = "No implementado"
-            return False
+            Return LlamarDIRA(ExecUrl, MensajeError)
         Catch objException As Exception
             com.Log( "EstaEnDIRA_EXT.Excepcion:" & objException.Message, "ERROR", "", "")
             MensajeError = "Excepcion:" & objException.Message
                 Return False
         End Try
 
+    End Function
+
+    '---------------------------------------------------------------------------------------------------
+    'Llama a DIRA y lee su respuesta: True si es "1"; si no, deja en MensajeError el error que indica.
+    '---------------------------------------------------------------------------------------------------
+    Protected Function LlamarDIRA(ByVal ExecUrl As String, ByRef MensajeError As String) As Boolean
+        com.Log( "ExecUrl:" & ExecUrl, "OpenUrl", "", "")
+        Dim objWResponse As HttpWebResponse = HttpWebRequest.Create(ExecUrl).GetResponse()
+        Dim urlResult As String = New StreamReader(objWResponse.GetResponseStream()).ReadToEnd()
+        com.Log ( "LlamarDIRA.REceivedFromUrl:[" & urlResult & "]", "OpenUrl", "", "")
+        Select case urlResult
+            Case "1"
+                Return True
+            Case "0"
+                MensajeError = Err0
+            Case "2"
+                MensajeError = Err2
+            Case "3"
+                MensajeError = Err3
+            Case "4"
+                MensajeError = Err4
+            Case "5"
+                MensajeError = Err5
+            Case Else
+                MensajeError = ErrElse
+        End Select
+        MensajeError &= "[" & urlResult & "]"
+        Return False
     End Function
 
     public Function EstaEnDIRA_INT(ByVal CodigoDeUsuario As String , ByRef MensajeError As String) As Boolean
