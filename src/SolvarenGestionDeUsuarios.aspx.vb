@@ -77,13 +77,15 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
     Public Function Tipo2String(ByVal Tipo As eTipoDeUsuario) As String
         Try
             
-            Dim sqlSel As String = "SELECT NOMBRE FROM WHERE ID=" & CInt(pTipoUsuario).ToString
+            Dim sqlSel As String = "SELECT NOMBRE FROM TIPOSDEUSUARIO WHERE ID=" & CInt(Tipo).ToString
             dim rs As new   _Comunes.cSelect_ (   Com.BaseDatos   ,   sqlSel)
                 If rs.EOF Then
+                    rs.Close()
                     Return ""
                 End If
             
                        Tipo2String = rs.Campo(0).ToString.Trim
+                       rs.Close()
         Catch objException As Exception
             Return ""
         End Try
@@ -103,6 +105,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                     Return False
                 end if
                 if   rs.Campo(0).ToString = "1" Then            
+                    rs.Close()
                     Return True                    
                 end if
                 TrataERRor(Error_NoAutorizado)                        
@@ -125,7 +128,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
         MyBody.Attributes("onload")="" 
         
         dim asp as system.web.ui.control = page.FindControl("MyStylesheet")   
-        if not asp is nothing then
+        if not asp is nothing andalso not IsPostBack then
            directcast(asp, System.Web.UI.HtmlControls.HtmlLink).Href = "../../" & directcast(asp, System.Web.UI.HtmlControls.HtmlLink).Href
         end if
         
@@ -281,10 +284,12 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 If rs.EOF Then
                     TrataERRor(Err_UsuarioDesconocido)
                     ButtonBorrar.Style("display") = "none"
+                    rs.Close()
                     Exit Sub
                 End If
                 nombreUsuario.Value = rs.Campo("alias").ToString
                 descripcionUsuario.Value = rs.Campo("nombre").ToString
+                rs.Close()
             End If
         End If
     End Sub
@@ -298,7 +303,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 Return False
             End If
             Dim MensajeErrorDira As String = ""
-            If LlamarDIRA(ExecUrl & CodigoDeUsuario, MensajeErrorDira) Then Return True
+            If LlamarDIRA(ExecUrl & Uri.EscapeDataString(CodigoDeUsuario), MensajeErrorDira) Then Return True
             TrataERRor(MensajeErrorDira)
             Return False
 
@@ -321,7 +326,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 TrataERRor( "Error. no está configurada la URL de acceso a DIRA para el alta de usuarios")
                 Return False
             End If
-            ExecUrl += CodigoDeUsuario
+            ExecUrl += Uri.EscapeDataString(CodigoDeUsuario)
            
             com.Log( "ExecUrl:" & ExecUrl, "OpenUrl", "", "")
             
@@ -334,6 +339,8 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
             objReader = New StreamReader(objWResponse.GetResponseStream())
 
             urlResult = objReader.ReadToEnd()
+            objReader.Close()
+            objWResponse.Close()
             com.Log ( "AltaDIRA.REceivedFromUrl:[" & urlResult & "]", "OpenUrl", "", "")
             com.Log ( "AltaDIRA.REceivedFromUrl.tostring:[" & objWResponse.ToString() & "]", "OpenUrl", "", "")
             
@@ -374,7 +381,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 TrataERRor( "Error. no está configurada la URL de acceso a DIRA para la baja de usuarios Externos.")
                 Return False
             End If
-            If LlamarDIRA(ExecUrl & CodigoDeUsuario, MensajeErrorDira) Then Return True
+            If LlamarDIRA(ExecUrl & Uri.EscapeDataString(CodigoDeUsuario), MensajeErrorDira) Then Return True
             TrataERRor(MensajeErrorDira)
             Return False
         Catch objException As Exception
@@ -401,7 +408,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 TrataERRor( "Error. no está configurada la URL de acceso a DIRA para la baja de usuarios. SOLVAREN_URL_DELETEUSER")
                 Return False
             End If
-            ExecUrl += CodigoDeUsuario
+            ExecUrl += Uri.EscapeDataString(CodigoDeUsuario)
            
             com.Log( "ExecUrl:" & ExecUrl, "OpenUrl", "", "")
 
@@ -418,6 +425,8 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
 
             objReader = New StreamReader(objWResponse.GetResponseStream())
             urlResult = objReader.ReadToEnd()
+            objReader.Close()
+            objWResponse.Close()
             com.Log ( "BajaDIRA.REceivedFromUrl:[" & urlResult & "]", "OpenUrl", "", "")
             com.Log ( "BajaDIRA.REceivedFromUrl.tostring:[" & objWResponse.ToString() & "]", "OpenUrl", "", "")
 
@@ -457,7 +466,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 MensajeError = "No está configurada la URL de acceso a DIRA para el comprobar el usuario Externo"
                 Return False
             End If
-            ExecUrl += CodigoDeUsuario
+            ExecUrl += Uri.EscapeDataString(CodigoDeUsuario)
             Return LlamarDIRA(ExecUrl, MensajeError)
         Catch objException As Exception
             com.Log( "EstaEnDIRA_EXT.Excepcion:" & objException.Message, "ERROR", "", "")
@@ -474,6 +483,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
         com.Log( "ExecUrl:" & ExecUrl, "OpenUrl", "", "")
         Dim objWResponse As HttpWebResponse = HttpWebRequest.Create(ExecUrl).GetResponse()
         Dim urlResult As String = New StreamReader(objWResponse.GetResponseStream()).ReadToEnd()
+        objWResponse.Close()
         com.Log ( "LlamarDIRA.REceivedFromUrl:[" & urlResult & "]", "OpenUrl", "", "")
         Select case urlResult
             Case "1"
@@ -507,7 +517,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 MensajeError = "No está configurada la URL de acceso a DIRA para el comprobar el usuario"
                 Return False
             End If
-            ExecUrl += CodigoDeUsuario
+            ExecUrl += Uri.EscapeDataString(CodigoDeUsuario)
             com.Log( "ExecUrl:" & ExecUrl, "OpenUrl", "", "")
             objWRequest = HttpWebRequest.Create(ExecUrl)
             objWRequest.Method="GET"
@@ -520,6 +530,8 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
             objWResponse = objWRequest.GetResponse()
             objReader = New StreamReader(objWResponse.GetResponseStream())
             urlResult = objReader.ReadToEnd()
+            objReader.Close()
+            objWResponse.Close()
             com.Log ( "EstaEnDira.REceivedFromUrl:[" & urlResult & "]", "OpenUrl", "", "")
 
             com.Log ( "EstaEnDira.REceivedFromUrl.tostring:[" & objWResponse.ToString() & "]", "OpenUrl", "", "")
@@ -681,8 +693,8 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
             If Not AltaPlan(nombreUsuario.Value, descripcionUsuario.Value) Then
                 If Saluda Then
                     BajaDIRA_INT(nombreUsuario.Value)
-                    Exit Sub
                 End If
+                Exit Sub
             End If
 
                     Response.Redirect(Request.Url.ToString() & "&estado=altaok")

@@ -77,6 +77,14 @@ Namespace Stubs
                     Resultado.Rows.Add(IIf(Tablas.Tables("AUTORIZADOS").Select("DNI='" & m.Groups(1).Value & "' AND TIPO='" & CInt(m.Groups(2).Value) & "'").Length > 0, 1, 0))
                     Return Resultado
                 End If
+                m = Regex.Match(Texto, "^SELECT NOMBRE FROM TIPOSDEUSUARIO WHERE ID=(-?\d+)$", RegexOptions.IgnoreCase)
+                If m.Success Then
+                    Resultado.Columns.Add("NOMBRE")
+                    For Each Fila As DataRow In Tablas.Tables("TIPOSDEUSUARIO").Select("ID='" & CLng(m.Groups(1).Value) & "'")
+                        Resultado.Rows.Add(Fila("NOMBRE"))
+                    Next
+                    Return Resultado
+                End If
                 m = Regex.Match(Texto, "^SELECT ALIAS, LTRIM\(ISNULL\(NOMBRE,''\) \+ ' ' \+ ISNULL\(APELLIDOS,''\)\) AS NOMBRE FROM VIEW_MASTER WHERE CONTRATO=(-?\d+)$", RegexOptions.IgnoreCase)
                 If m.Success Then
                     Resultado.Columns.Add("ALIAS")
@@ -88,6 +96,9 @@ Namespace Stubs
                 End If
                 m = Regex.Match(Texto, "^DECLARE @EXIT AS INT EXEC PC_PRERUSUARIOSALTA '((?:[^']|'')*)','((?:[^']|'')*)',(\d+),([01])$", RegexOptions.IgnoreCase)
                 If m.Success Then
+                    If Tablas.Tables("USUARIOS").Select("ALIAS='" & m.Groups(2).Value & "' AND TIPO='" & CInt(m.Groups(3).Value) & "'").Length > 0 Then
+                        Throw New SqlServerException("El usuario ya está dado de alta")
+                    End If
                     Dim Nueva As DataRow = Tablas.Tables("USUARIOS").NewRow()
                     UltimoContrato += 1
                     Nueva("CONTRATO") = UltimoContrato

@@ -9,7 +9,7 @@ Public Class PaginaTests
         Navegador.Abrir("accion=alta&tipo=3&tipoacceso=1")
         Assert.Equal("", Navegador.Resultado())
         Assert.Equal("", Navegador.Valor("nombreUsuario"))
-        Assert.Contains("Alta como Usuario Interno", Navegador.Html)
+        Assert.Contains(">Gestor Alta como Usuario Interno<", Navegador.Html)
     End Sub
 
     <Fact>
@@ -57,6 +57,14 @@ Public Class PaginaTests
         Assert.Equal("1", Dira("int/esta?usuario=mlopez"))
         Navegador.Abrir("accion=baja&tipo=3&tipoacceso=1&user=" & Contrato(Navegador, "mlopez"))
         Assert.Equal("María López Gil", Navegador.Valor("descripcionUsuario").Trim())
+        Navegador.Abrir("accion=alta&tipo=3&tipoacceso=1")
+        Navegador.Pulsar("ButtonAceptar", "nombreUsuario=mlopez", "descripcionUsuario=María López Gil")
+        Assert.Equal("El usuario ya está dado de alta", Navegador.Resultado())
+        Assert.DoesNotContain("estado=altaok", Navegador.Url)
+        Navegador.Abrir("accion=alta&tipo=3&tipoacceso=1")
+        Navegador.Pulsar("ButtonAceptar", "nombreUsuario=i&d.jruiz", "descripcionUsuario=Javier Ruiz Sanz")
+        Assert.EndsWith("&estado=altaok", Navegador.Url)
+        Assert.Equal("1", Dira("int/esta?usuario=i%26d.jruiz"))
     End Sub
 
     <Fact>
