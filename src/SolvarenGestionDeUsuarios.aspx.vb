@@ -679,19 +679,19 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
             Dim MensajeErrorDira As String = ""
             Dim yaEstaba As Boolean = EstaEnDIRA_INT(nombreUsuario.Value, MensajeErrorDira)
 
-            Dim Saluda As Boolean = False
+            Dim DadoDeAltaEnDira As Boolean = False
 
             If Not yaEstaba Then
                 If Not AltaDIRA_INT(nombreUsuario.Value.Trim) Then
                     Exit Sub
                 Else
                     yaEstaba = True
-                    Saluda = True
+                    DadoDeAltaEnDira = True
                 End If
             End If
 
             If Not AltaPlan(nombreUsuario.Value, descripcionUsuario.Value) Then
-                If Saluda Then
+                If DadoDeAltaEnDira Then
                     BajaDIRA_INT(nombreUsuario.Value)
                 End If
                 Exit Sub
@@ -714,16 +714,16 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
             End If
 
             Dim MensajeErrorDira As String = ""
-            Dim Saluda As Boolean = False
+            Dim DadoDeAltaEnDira As Boolean = False
 
             If Not AltaDIRA_EXT(descripcionUsuario.Value.Trim) Then
                 Exit Sub
             Else
-                Saluda = True
+                DadoDeAltaEnDira = True
             End If
 
             If Not AltaPlan(nombreUsuario.Value, descripcionUsuario.Value) Then
-                If Saluda Then
+                If DadoDeAltaEnDira Then
                     BajaDIRA_EXT(nombreUsuario.Value)
                     Exit Sub
                 End If
