@@ -95,7 +95,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
     Protected Function ComprobarPermisos() As Boolean
         Try
             dim sqlSel As String = "DECLARE @EXIT AS INT  " &
-			"EXEC PC_PRERUSUARIOSAUTORIZADO " & Com.MiDNI.ToString & "," & CInt(pTipoUsuario).ToString   & ", @EXIT OUTPUT; "&
+			"EXEC PC_PRERUSUARIOSAUTORIZADO " & Com.MiDNI & "," & CInt(pTipoUsuario).ToString   & ", @EXIT OUTPUT; "&
 			"SELECT @EXIT"
             dim rs As new   _Comunes.cSelect_ (   Com.BaseDatos   ,   sqlSel)
                 if  rs.EOF then
@@ -127,9 +127,8 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
         com = cUtilMisc.PrepararPagina_(me, PreferenciasDeUsuario, False, Nothing, False, False, False, 0, True)        
         MyBody.Attributes("onload")="" 
         
-        dim asp as system.web.ui.control = page.FindControl("MyStylesheet")   
-        if not asp is nothing andalso not IsPostBack then
-           directcast(asp, System.Web.UI.HtmlControls.HtmlLink).Href = "../../" & directcast(asp, System.Web.UI.HtmlControls.HtmlLink).Href
+        if not MyStylesheet is nothing andalso not IsPostBack then
+           MyStylesheet.Href = "../../" & MyStylesheet.Href
         end if
         
         If IsNumeric(Request.QueryString("tipo")) Then
@@ -143,7 +142,7 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
             End If
             
             If Not cUtilCadena.IsNull(Request.QueryString("nocomprobar")) Then
-                pNoComprobar = IIf(Request.QueryString("nocomprobar").Trim = "1", True, False)
+                pNoComprobar = Request.QueryString("nocomprobar").Trim = "1"
             End If
             Estado = Request.QueryString("estado")
             If cUtilCadena.IsNull(Estado) Then
@@ -296,7 +295,6 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
 
     Public Function AltaDIRA_EXT(ByVal CodigoDeUsuario As String) As Boolean
       Try
-            Dim urlResult As String = ""
             Dim ExecUrl As String = Com.GetOpcionValue(SOLVAREN_URL_ADDUSER_EX)
             If cUtilCadena.IsNull(ExecUrl) Then
                 TrataERRor("Error. no está configurada la URL de acceso a DIRA para el alta de usuarios externos")
@@ -713,7 +711,6 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
                 Exit Sub
             End If
 
-            Dim MensajeErrorDira As String = ""
             Dim DadoDeAltaEnDira As Boolean = False
 
             If Not AltaDIRA_EXT(descripcionUsuario.Value.Trim) Then
