@@ -344,21 +344,21 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
             
             Select case urlResult
                 Case "2"
-                    TrataERRor("Ha ocurrido un error en la conexión con el directorio activo. [" & urlResult  & "]")
+                    TrataERRor(Err2 & "[" & urlResult  & "]")
                     Return False
                 Case "1"
                     Return True
                 Case "3"
-                    TrataERRor("Ha ocurrido un error al leer del fichero de propiedades del directorio activo. [" & urlResult  & "]")
+                    TrataERRor(Err3 & "[" & urlResult  & "]")
                     Return False
                 Case "4"
-                    TrataERRor("Ha ocurrido un error al grabar/borrar/recuperar usuarios del directorio activo. [" & urlResult  & "]")
+                    TrataERRor(Err4 & "[" & urlResult  & "]")
                     Return False
                 Case "5"
-                    TrataERRor("Ha ocurrido un error al grabar/borrar/recuperar usuarios del directorio activo. [" & urlResult  & "]")
+                    TrataERRor(Err5 & "[" & urlResult  & "]")
                     Return False
                 Case Else 
-                    TrataERRor("Respuesta no esperada. [" & urlResult  & "]")
+                    TrataERRor(ErrElse & "[" & urlResult  & "]")
                     Return False
             End Select
         Catch objException As Exception
@@ -430,24 +430,24 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
 
             Select case urlResult
                 Case "0"
-                    TrataERRor("El usuario no está dado de alta en el grupo de usuarios del directorio activo. [" & urlResult  & "]")
+                    TrataERRor(Err0 & "[" & urlResult  & "]")
                     Return False
                 Case "1"
                     Return True
                 Case "2"
-                    TrataERRor("Ha ocurrido un error en la conexión con el directorio activo. [" & urlResult  & "]")
+                    TrataERRor(Err2 & "[" & urlResult  & "]")
                     Return False
                 Case "3"
-                    TrataERRor("Ha ocurrido un error al leer del fichero de propiedades del directorio activo. [" & urlResult  & "]")
+                    TrataERRor(Err3 & "[" & urlResult  & "]")
                     Return False
                 Case "4"
-                    TrataERRor("Ha ocurrido un error al grabar/borrar/recuperar usuarios del directorio activo. [" & urlResult  & "]")
+                    TrataERRor(Err4 & "[" & urlResult  & "]")
                     Return False
                 Case "5"
-                    TrataERRor("Ha ocurrido un error al grabar/borrar/recuperar usuarios del directorio activo. [" & urlResult  & "]")
+                    TrataERRor(Err5 & "[" & urlResult  & "]")
                     Return False
                 Case Else 
-                    TrataERRor("Respuesta no esperada. [" & urlResult  & "]")
+                    TrataERRor(ErrElse & "[" & urlResult  & "]")
                     Return False
             End Select
         Catch objException As Exception
@@ -536,29 +536,29 @@ Public Class clientes_SOLVAREN_SolvarenGestionDeUsuarios
 
             Select case urlResult
                 Case "0"
-                    MensajeError = "El usuario no está dado de alta en el grupo de usuarios del directorio activo. [" & urlResult  & "]"
+                    MensajeError = Err0 & "[" & urlResult  & "]"
                     Return False
 
                 Case "1"
                     Return True
 
                 Case "2"
-                    MensajeError = "Ha ocurrido un error en la conexión con el directorio activo. [" & urlResult  & "]"
+                    MensajeError = Err2 & "[" & urlResult  & "]"
                     Return False
 
                 Case "3"
-                    MensajeError =  "Ha ocurrido un error al leer del fichero de propiedades del directorio activo. [" & urlResult  & "]"
+                    MensajeError =  Err3 & "[" & urlResult  & "]"
                     Return False
 
                 Case "4"
-                    MensajeError =  "Ha ocurrido un error al grabar/borrar/recuperar usuarios del directorio activo. [" & urlResult  & "]"
+                    MensajeError =  Err4 & "[" & urlResult  & "]"
                     Return False
 
                 Case "5"
-                    MensajeError = "Ha ocurrido un error al grabar/borrar/recuperar usuarios del directorio activo. [" & urlResult  & "]"
+                    MensajeError = Err5 & "[" & urlResult  & "]"
                     Return False
                 Case Else 
-                    MensajeError = "Respuesta no esperada. [" & urlResult  & "]"
+                    MensajeError = ErrElse & "[" & urlResult  & "]"
                     Return False
             End Select
            
